@@ -50,5 +50,6 @@ http {
 CONF
 nginx -c "$run/nginx.conf"
 trap 'nginx -c "$run/nginx.conf" -s stop' EXIT
+trap exit INT TERM
 echo "Site: http://127.0.0.1:$port/default.aspx"
 MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:$fastcgi_port
