@@ -19,12 +19,12 @@ if [ -n "$missing" ]; then
 fi
 
 cluster=$(pg_lsclusters -h | awk 'NR==1 {print $1 " " $2}')
-pg_ctlcluster $cluster start 2>/dev/null || true
+pg_ctlcluster $cluster status >/dev/null || pg_ctlcluster $cluster start
 until pg_isready -q -h 127.0.0.1; do sleep 1; done
 sql() { su postgres -c "psql -qtA -c \"$1\""; }
 [ "$(sql "SELECT 1 FROM pg_roles WHERE rolname = 'weblog'")" = 1 ] || sql "CREATE ROLE weblog LOGIN PASSWORD 'weblog'"
 [ "$(sql "SELECT 1 FROM pg_database WHERE datname = 'weblog'")" = 1 ] || sql "CREATE DATABASE weblog OWNER weblog"
-PGPASSWORD=weblog psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U weblog -d weblog -f src/WebLog.sql
+PGPASSWORD=weblog PGOPTIONS="-c client_min_messages=warning" psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U weblog -d weblog -f src/WebLog.sql
 
 dotnet build src/Project04.vbproj -nologo -v q
 
