@@ -10,7 +10,7 @@ Imports Xunit
 Public Class WebSite
     Implements IDisposable
 
-    Public Shared ReadOnly Url As String = If(Environment.GetEnvironmentVariable("WEBLOG_URL"), "http://127.0.0.1:8080/")
+    Private Shared ReadOnly Url As String = If(Environment.GetEnvironmentVariable("WEBLOG_URL"), "http://127.0.0.1:8080/")
     Private Const Connection As String = "Host=127.0.0.1;Database=weblog;Username=weblog;Password=weblog"
     Private ReadOnly objClient As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False}) With {.BaseAddress = New Uri(Url)}
     Private ReadOnly lstSites As New List(Of Guid)
@@ -20,9 +20,12 @@ Public Class WebSite
     End Function
 
     Public Function Page(ByVal path As String) As String
-        Dim objResponse = [Get](path)
-        Dim strHtml = objResponse.Content.ReadAsStringAsync().Result
-        Assert.True(objResponse.IsSuccessStatusCode, strHtml)
+        Return ReadPage([Get](path))
+    End Function
+
+    Private Shared Function ReadPage(ByVal response As HttpResponseMessage) As String
+        Dim strHtml = response.Content.ReadAsStringAsync().Result
+        Assert.True(response.IsSuccessStatusCode, strHtml)
         Return strHtml
     End Function
 
@@ -47,10 +50,7 @@ Public Class WebSite
         For i = 0 To fields.Length - 1 Step 2
             If fields(i + 1) Is Nothing Then dicForm.Remove(fields(i)) Else dicForm(fields(i)) = fields(i + 1)
         Next
-        Dim objResponse = objClient.PostAsync(path, New FormUrlEncodedContent(dicForm)).Result
-        Dim strHtml = objResponse.Content.ReadAsStringAsync().Result
-        Assert.True(objResponse.IsSuccessStatusCode, strHtml)
-        Return strHtml
+        Return ReadPage(objClient.PostAsync(path, New FormUrlEncodedContent(dicForm)).Result)
     End Function
 
     Public Function AddSite(ByVal machineName As String, ByVal siteIndex As Short, ByVal siteName As String, ByVal registered As Boolean, Optional ByVal tableName As String = "none") As Guid
