@@ -72,11 +72,11 @@ Public Class DefaultPage
 
         For Each objRow In AvailableSitesGrid.Items
             'Get the row data
-            blnRegistered = CType(CType(objRow.Cells(2), TableCell).FindControl("Registered"), CheckBox).Checked
+            blnRegistered = CType(objRow.Cells(2).FindControl("Registered"), CheckBox).Checked
             ' The label text must be a GUID, or New Guid throws and the loop stops.
-            strSiteID = CType(CType(objRow.Cells(0), TableCell).FindControl("SiteID"), Label).Text.Trim()
+            strSiteID = CType(objRow.Cells(0).FindControl("SiteID"), Label).Text.Trim()
             ' Short.Parse throws unless the text is a whole number from -32768 to 32767.
-            strSiteIndex = CType(CType(objRow.Cells(0), TableCell).FindControl("SiteIndex"), Label).Text.Trim()
+            strSiteIndex = CType(objRow.Cells(0).FindControl("SiteIndex"), Label).Text.Trim()
             objSiteID = New Guid(strSiteID)
             ' Uses the name the grid was bound for, so an unapplied edit in the text box has no
             ' effect here.
