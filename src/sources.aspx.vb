@@ -26,8 +26,7 @@ Public Class Sources
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim objDatabase As New WebLogDataAccess.Database(Application("Connection").ToString)
-        Dim objSiteID As Guid
-        Dim objParseID As New Guid
+        Dim objSiteID As New Guid
 
         If Not Page.IsPostBack Then
             ' On first load, a missing or malformed ID sends the user back to default.aspx, and
@@ -35,7 +34,6 @@ Public Class Sources
             If Request.QueryString("ID") <> Nothing Then
                 Try
                     objSiteID = New Guid(Request.QueryString("ID"))
-                    objParseID = objSiteID
                 Catch
                     Response.Redirect("default.aspx", True)
                 End Try
@@ -45,13 +43,13 @@ Public Class Sources
             End If
         Else
             ' Not guarded here, because the first load already checked the ID.
-            objParseID = New Guid(Request.QueryString("ID"))
+            objSiteID = New Guid(Request.QueryString("ID"))
         End If
 
-        ViewReports.NavigateUrl = "reports.aspx?ID=" & Server.UrlEncode(objParseID.ToString)
+        ViewReports.NavigateUrl = "reports.aspx?ID=" & Server.UrlEncode(objSiteID.ToString)
 
         ' Binds on every request, so the paging handler's DataBind has a data source.
-        LogSourcesGrid.DataSource = objDatabase.GetLogSources(objParseID)
+        LogSourcesGrid.DataSource = objDatabase.GetLogSources(objSiteID)
         LogSourcesGrid.DataBind()
 
     End Sub
